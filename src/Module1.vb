@@ -118,7 +118,6 @@ Module Module1
         Dim coldindexnr As Integer = dsdaten.Tables(0).Rows(0)(0) + 1
         get_data("select * from dokumentcoldindexwert where dokumentid=@ursprung", "Dokumentcoldindexwert", False)
         ds.Tables.Add(dsdaten.Tables(0).Copy)
-        ds.Tables("Dokumentcoldindexwert").Rows(0)("Dokumentid") = dokumentid_ziel
         get_data("select * from dokumentcoldindexwert where dokumentid=@ziel", "Dokumentcoldindexwert", True)
 
         For Each zeile As DataRow In ds.Tables("Dokumentcoldindexwert").Rows
@@ -127,6 +126,7 @@ Module Module1
                 neueRow(dc.ColumnName) = zeile(dc.ColumnName)
             Next
             neueRow("coldindexwertnr") = coldindexnr
+            neueRow("Dokumentid") = dokumentid_ziel
             coldindexnr += 1
             dsdaten.Tables(0).Rows.Add(neueRow)
         Next
@@ -175,6 +175,7 @@ Module Module1
         Else
 
             Dim cb As New SqlClient.SqlCommandBuilder(dadaten)
+            dadaten.Update(dsdaten.Tables(0))
         End If
 
     End Sub
