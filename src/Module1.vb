@@ -278,9 +278,9 @@ Module Module1
                 s = row_source.ItemArray(0).ToString
                 d = row_destination(0).ToString
 
-                If s = d Then bool_exists = True
+                ' Rows that production already holds were filled unchanged; only they count as existing.
+                If s = d And row_destination.RowState = DataRowState.Unchanged Then bool_exists = True
             Next
-            bool_exists = False
             If bool_exists = False Then
                 Dim update As String = ""
                 update = "insert [dbo].[" & dt_source.TableName & "] ("
@@ -288,7 +288,7 @@ Module Module1
                 For Each column As DataColumn In dt_source.Columns
                     update &= "[" & column.ColumnName & "], "
                 Next
-                update = update & ") values ("
+                update = update.TrimEnd(","c, " "c) & ") values ("
 
                 For Each column As DataColumn In dt_source.Columns
 
@@ -303,6 +303,8 @@ Module Module1
 
                     If datactype.Name = "Int32" Then update &= row_source(column.ColumnName).ToString & ", "
                     If datactype.Name = "Int64" Then update &= row_source(column.ColumnName).ToString & ", "
+                    If datactype.Name = "Int16" Or datactype.Name = "Byte" Or datactype.Name = "Decimal" Or datactype.Name = "Double" Or datactype.Name = "Single" Then update &= Convert.ToString(row_source(column.ColumnName), Globalization.CultureInfo.InvariantCulture) & ", "
+                    If datactype.Name = "Guid" Then update &= "N'" & row_source(column.ColumnName).ToString & "', "
                     If datactype.Name = "String" Then
                         Dim temp As String = row_source(column.ColumnName).ToString
                         ' Single quotes are doubled so the value stays inside its N'...' literal.
@@ -322,11 +324,9 @@ Module Module1
                     End If
 
                 Next
-                update &= ") "
-                ' This removes the trailing separator after the last column and value: "[a], [b],
-                ' ) values (1, 2, ) " becomes "[a], [b]) values (1, 2) ".
-                update = update.Replace(",)", ")")
-                update = update.Replace(", )", ")")
+                ' The trailing separator after the last column and value is trimmed, so "[a], [b], "
+                ' becomes "[a], [b]) values (" and "1, 2, " becomes "1, 2) "; quoted values stay as they are.
+                update = update.TrimEnd(","c, " "c) & ") "
                 statement.AppendText(update)
                 statement.AppendText(Environment.NewLine)
                 statement.AppendText("Go")

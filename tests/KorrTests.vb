@@ -60,6 +60,8 @@ insert into notizen values (50, 'DOC1', 'n1', '2020-01-01 12:00:00'), (51, 'DOC1
 
     <Fact>
     Sub ScriptModeWritesTheScriptAndAppendsOnTheNextRun()
+        Abfrage("prod", "alter table dokumentcoldindexwert add column betrag float")
+        Abfrage("int", "alter table dokumentcoldindexwert add column betrag float; update dokumentcoldindexwert set betrag = 1.5 where coldindexwertnr = 1")
         Korr("DOC1", "DOC2")
         Dim skript = File.ReadAllText(Path.Combine(ordner, "DOC2.sql"))
         Assert.Equal({
@@ -72,8 +74,8 @@ insert into notizen values (50, 'DOC1', 'n1', '2020-01-01 12:00:00'), (51, 'DOC1
             "Update Statushistory set dokumentid='DOC2',status=4713 where statushistorynr=11 and dokumentid = 'DOC1'",
             "Update Statushistory set dokumentid='DOC2',status=7 where statushistorynr=12 and dokumentid = 'DOC1'",
             "SET IDENTITY_INSERT [dbo].[Dokumentcoldindexwert] ON",
-            "insert [dbo].[Dokumentcoldindexwert] ([coldindexwertnr], [dokumentid], [wert]) values (901, N'DOC2', N'x')",
-            "insert [dbo].[Dokumentcoldindexwert] ([coldindexwertnr], [dokumentid], [wert]) values (902, N'DOC2', N'y')",
+            "insert [dbo].[Dokumentcoldindexwert] ([coldindexwertnr], [dokumentid], [wert], [betrag]) values (901, N'DOC2', N'x', 1.5)",
+            "insert [dbo].[Dokumentcoldindexwert] ([coldindexwertnr], [dokumentid], [wert], [betrag]) values (902, N'DOC2', N'y', NULL)",
             "SET IDENTITY_INSERT [dbo].[Dokumentcoldindexwert] OFF",
             "Update notizen set dokumentid='DOC2' where notiznr=50 and dokumentid = 'DOC1'",
             "Update email_attachment set dokument_id='DOC2' where dokument_id='DOC1'"},

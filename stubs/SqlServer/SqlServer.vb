@@ -118,6 +118,7 @@ Module SqlServer
                 Case "int" : w.Write(Bytes(&H26, 4))
                 Case "bit" : w.Write(Bytes(&H68, 1))
                 Case "datetime" : w.Write(Bytes(&H6F, 8))
+                Case "float" : w.Write(Bytes(&H6D, 8))
                 Case Else : w.Write(Bytes(&HE7, &H40, &H1F, 9, 4, &HD0, 0, &H34))
             End Select
             BVarchar(w, rd.GetName(i))
@@ -137,7 +138,7 @@ Module SqlServer
     Function Kind(rd As SqliteDataReader, i As Integer) As String
         Dim t = rd.GetDataTypeName(i).ToLowerInvariant()
         If t.StartsWith("int") Then Return "int"
-        If t = "bit" Or t = "datetime" Then Return t
+        If t = "bit" Or t = "datetime" Or t = "float" Then Return t
         Return "nvarchar"
     End Function
 
@@ -183,6 +184,9 @@ Module SqlServer
                 w.Write(CInt(v))
             Case "bit"
                 w.Write(Bytes(1, v))
+            Case "float"
+                w.Write(CByte(8))
+                w.Write(CDbl(v))
             Case "datetime"
                 Dim d = DateTime.Parse(CStr(v), Globalization.CultureInfo.InvariantCulture)
                 w.Write(CByte(8))
