@@ -253,8 +253,8 @@ Module Module1
             Return statement.Text
         End If
 
-        For Each ds As DataColumn In dt_source.Columns
-            If ds.AutoIncrement = True Then
+        For Each dc As DataColumn In dt_source.Columns
+            If dc.AutoIncrement = True Then
                 bool_Ident = True
             End If
 
@@ -298,25 +298,25 @@ Module Module1
                     If row_source(column.ColumnName) Is DBNull.Value Then update &= "NULL, " : Continue For
                     If row_source(column.ColumnName).ToString = "" Then update &= "N'', " : Continue For
 
-                    Dim datactype As Type
-                    datactype = column.DataType
+                    Dim datatype As Type
+                    datatype = column.DataType
 
-                    If datactype.Name = "Int32" Then update &= row_source(column.ColumnName).ToString & ", "
-                    If datactype.Name = "Int64" Then update &= row_source(column.ColumnName).ToString & ", "
-                    If datactype.Name = "Int16" Or datactype.Name = "Byte" Or datactype.Name = "Decimal" Or datactype.Name = "Double" Or datactype.Name = "Single" Then update &= Convert.ToString(row_source(column.ColumnName), Globalization.CultureInfo.InvariantCulture) & ", "
-                    If datactype.Name = "Guid" Then update &= "N'" & row_source(column.ColumnName).ToString & "', "
-                    If datactype.Name = "String" Then
+                    If datatype.Name = "Int32" Then update &= row_source(column.ColumnName).ToString & ", "
+                    If datatype.Name = "Int64" Then update &= row_source(column.ColumnName).ToString & ", "
+                    If datatype.Name = "Int16" Or datatype.Name = "Byte" Or datatype.Name = "Decimal" Or datatype.Name = "Double" Or datatype.Name = "Single" Then update &= Convert.ToString(row_source(column.ColumnName), Globalization.CultureInfo.InvariantCulture) & ", "
+                    If datatype.Name = "Guid" Then update &= "N'" & row_source(column.ColumnName).ToString & "', "
+                    If datatype.Name = "String" Then
                         Dim temp As String = row_source(column.ColumnName).ToString
                         ' Single quotes are doubled so the value stays inside its N'...' literal.
                         temp = temp.Replace("'", "''")
                         update &= "N'" & temp & "', "
                     End If
-                    If datactype.Name = "Boolean" Then
+                    If datatype.Name = "Boolean" Then
                         If row_source(column.ColumnName).ToString = "True" Then update &= "1, " : Continue For
                         update &= "0, " : Continue For
 
                     End If
-                    If datactype.Name = "DateTime" Then
+                    If datatype.Name = "DateTime" Then
                         Dim datum As Date = row_source(column.ColumnName)
                         ' The "s" format does not depend on culture and drops fractional seconds,
                         ' for example 2019-12-31T23:59:58.
