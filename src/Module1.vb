@@ -58,7 +58,6 @@ Module Module1
         ' production maximum: a maximum of 4711 gives 4712, 4713 and so on.
         get_data("Select top 1 * from dokument_Status order by dokument_statusnr desc", "Dokument_Status", True)
         Dim statusnr As Integer = dsdaten.Tables(0).Rows(0)(0)
-        Dim new_statusnr As Integer = statusnr
         statusnr += 1
         get_data("Select * from dokument_status where dokumenitid=@ziel", "Dokument_Status", True)
         For Each zeile As DataRow In ds.Tables("Dokument_Status").Rows
@@ -180,20 +179,16 @@ Module Module1
 
     End Sub
     Sub Generate_Script(tablename As String)
-        Dim text As String
-        text = ScriptRecord(tablename)
-        Write_File(text)
+        Write_File(ScriptRecord(tablename))
 
     End Sub
-    Function Write_File(s As String)
+    Sub Write_File(s As String)
         Dim append As Boolean = False
         ' There is one script file per target ID in temppfad, and later calls append to it.
         ' temppfad is joined without a separator, so it must end with one.
         Dim dateiname As String = My.Settings.temppfad & dokumentid_ziel & ".sql"
         If System.IO.File.Exists(dateiname) Then
             append = True
-        Else
-
         End If
         Dim fs As New System.IO.StreamWriter(dateiname, append)
 
@@ -201,7 +196,7 @@ Module Module1
         fs.Flush()
         fs.Close()
 
-    End Function
+    End Sub
 
     'Create Script von einer DataTable-Row
     Private Function ScriptRecord(tablename As String) As String
@@ -272,18 +267,14 @@ Module Module1
         For Each row_source As DataRow In dt_source.Rows
             bool_exists = False
             For Each row_destination As DataRow In dt_destination.Rows
-                Dim s As String = ""
-                Dim d As String = ""
-
-                s = row_source.ItemArray(0).ToString
-                d = row_destination(0).ToString
+                Dim s As String = row_source(0).ToString
+                Dim d As String = row_destination(0).ToString
 
                 ' Rows that production already holds were filled unchanged; only they count as existing.
                 If s = d And row_destination.RowState = DataRowState.Unchanged Then bool_exists = True
             Next
             If bool_exists = False Then
-                Dim update As String = ""
-                update = "insert [dbo].[" & dt_source.TableName & "] ("
+                Dim update As String = "insert [dbo].[" & dt_source.TableName & "] ("
 
                 For Each column As DataColumn In dt_source.Columns
                     update &= "[" & column.ColumnName & "], "
@@ -291,15 +282,12 @@ Module Module1
                 update = update.TrimEnd(","c, " "c) & ") values ("
 
                 For Each column As DataColumn In dt_source.Columns
-
-                    update = update & ""
                     ' NULL is written unquoted. An empty value becomes N'' before any
                     ' type-specific handling.
                     If row_source(column.ColumnName) Is DBNull.Value Then update &= "NULL, " : Continue For
                     If row_source(column.ColumnName).ToString = "" Then update &= "N'', " : Continue For
 
-                    Dim datatype As Type
-                    datatype = column.DataType
+                    Dim datatype As Type = column.DataType
 
                     If datatype.Name = "Int32" Then update &= row_source(column.ColumnName).ToString & ", "
                     If datatype.Name = "Int64" Then update &= row_source(column.ColumnName).ToString & ", "
